@@ -29,7 +29,7 @@ Public Class Scanner
             If value And Reader Is Nothing Then
                 ' Not a background thread: it keeps the program alive until the input ends.
                 Reader = New Thread(AddressOf ReadLabels)
-                Reader.Start()
+                Reader.Start(Console.In)
             End If
         End Set
     End Property
@@ -38,8 +38,9 @@ Public Class Scanner
     ''' Each label waits in the device until data events are enabled and handled, then turns them
     ''' off as it is delivered. Reading stops when the input ends or the device is disabled.
     ''' </summary>
-    Private Sub ReadLabels()
-        Dim label As String = Console.In.ReadLine()
+    Private Sub ReadLabels(ByVal stream As Object)
+        Dim input As IO.TextReader = DirectCast(stream, IO.TextReader)
+        Dim label As String = input.ReadLine()
         Do While label IsNot Nothing
             Do Until DataEventEnabled And DataEventEvent IsNot Nothing Or Not DeviceEnabled
                 Thread.Sleep(10)
@@ -53,7 +54,7 @@ Public Class Scanner
                 DataEventEnabled = False
                 RaiseEvent DataEvent(Me, New DataEventArgs())
             End If
-            label = Console.In.ReadLine()
+            label = input.ReadLine()
         Loop
     End Sub
 End Class
