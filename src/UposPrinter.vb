@@ -316,7 +316,8 @@ Public Class UposPrinter
             If Not File.Exists(ImagePath) Then Exit Sub
             If PosPrinterObject Is Nothing Then Exit Sub
 
-            PosPrinterObject.PrintBitmap(PrinterStation.Receipt, ImagePath, ImgWidth, ImgHeight)
+            ' PrintBitmap takes no height; -2 is the centre alignment value, as for SetBitmap.
+            PosPrinterObject.PrintBitmap(PrinterStation.Receipt, ImagePath, ImgWidth, -2)
         Catch ex As PosControlException
             ErrorLog(ex.Message, ErrorLogPath)
         End Try
@@ -325,11 +326,13 @@ Public Class UposPrinter
     Public Sub PrintBitmapImage(ByVal ImageObj As Image, Optional ByVal ImgWidth As Integer = 300, Optional ByVal ImgHeight As Integer = 150)
         Dim ImagePath As String
 
-        ' The image is written to a temporary file because PrintBitmap only accepts a file path.
+        ' The image is written to a temporary file because PrintBitmap only accepts a file path; the
+        ' file is deleted once printed.
         ImagePath = My.Computer.FileSystem.GetTempFileName
         ImageObj.Save(ImagePath)
 
         PrintBitmapImage(ImagePath, ImgWidth, ImgHeight)
+        File.Delete(ImagePath)
     End Sub
 
     Public Sub SetBitmapImageForPrinting(ByVal ImagePath As String, Optional ByVal ImgIdx As Integer = 1, Optional ByVal ImgWidth As Integer = 300)

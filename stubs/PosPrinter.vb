@@ -47,19 +47,23 @@ Public Class PosPrinter
     End Sub
 
     Public Sub SetBitmap(ByVal bitmapNumber As Integer, ByVal station As PrinterStation, ByVal fileName As String, ByVal width As Integer, ByVal alignment As Integer)
-        Bitmaps(bitmapNumber) = LoadBitmap(fileName, width)
+        Bitmaps(bitmapNumber) = LoadBitmap(fileName, width, alignment)
         ShowLine("bitmap " & bitmapNumber & " stored: " & Bitmaps(bitmapNumber))
     End Sub
 
     Public Sub PrintBitmap(ByVal station As PrinterStation, ByVal fileName As String, ByVal width As Integer, ByVal alignment As Integer)
-        ShowLine("[" & LoadBitmap(fileName, width) & "]")
+        ShowLine("[" & LoadBitmap(fileName, width, alignment) & "]")
     End Sub
 
-    Private Function LoadBitmap(ByVal fileName As String, ByVal width As Integer) As String
+    ''' <summary>
+    ''' Alignment -1, -2 and -3 put the bitmap left, centred or right; any other value is its first dot.
+    ''' </summary>
+    Private Function LoadBitmap(ByVal fileName As String, ByVal width As Integer, ByVal alignment As Integer) As String
         CheckEnabled()
         Try
             Using img As Image = Image.FromFile(fileName)
-                Return "bitmap " & IO.Path.GetFileName(fileName) & ", " & img.Width & "x" & img.Height & " printed " & width & " wide"
+                Return "bitmap " & IO.Path.GetFileName(fileName) & ", " & img.Width & "x" & img.Height & " printed " & width & " wide, " &
+                    If(alignment = -1, "left", If(alignment = -2, "centred", If(alignment = -3, "right", "from dot " & alignment)))
             End Using
         Catch ex As Exception
             Throw New PosControlException(fileName & " is not an image", ErrorCode.Failure)

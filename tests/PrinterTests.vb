@@ -83,7 +83,7 @@ Public Class PrinterTests
 
     <Fact>
     Public Sub StoresAndPrintsALogo()
-        Assert.Matches("bitmap 2 stored: bitmap \S+, 60x20 printed 300 wide\n.*<ESC>\|2B\n.*\[bitmap \S+, 60x20 ",
+        Assert.Matches("bitmap 2 stored: bitmap \S+, 60x20 printed 300 wide, centred\n.*<ESC>\|2B\n.*\[bitmap \S+, 60x20 ",
                        Output(Sub()
                                   Printer.SetBitmapImageForPrinting(New Bitmap(60, 20), 2)
                                   Printer.PrintStoredLogo(2)
@@ -92,7 +92,7 @@ Public Class PrinterTests
 
     <Fact>
     Public Sub PrintsABitmapImage()
-        Assert.Matches("^PosPrinter: \[bitmap \S+, 60x20 printed 200 wide\]\n$", Output(Sub() Printer.PrintBitmapImage(New Bitmap(60, 20), 200)))
+        Assert.Matches("^PosPrinter: \[bitmap \S+, 60x20 printed 200 wide, centred\]\n$", Output(Sub() Printer.PrintBitmapImage(New Bitmap(60, 20), 200)))
     End Sub
 
     <Fact>
