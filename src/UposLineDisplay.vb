@@ -70,6 +70,8 @@ Public Class UposLineDisplay
                 ' fully across. For example, 30 characters on 20 columns gives a window 50 wide.
                 Dim szText As Integer = textDisplay.Length + cols
 
+                ' The window of an earlier marquee is destroyed first, so windows do not pile up.
+                If LndObject.CurrentWindow <> 0 Then LndObject.DestroyWindow()
                 ' This is a one-row viewport, cols wide, over a one-row window szText wide.
                 LndObject.CreateWindow(RowIdx, ColIdx, 1, cols, 1, szText)
                 LndObject.DisplayTextAt(RowIdx, ColIdx, FixString(textDisplay), DisplayTextMode.Normal)
@@ -78,8 +80,8 @@ Public Class UposLineDisplay
                 LndObject.MarqueeType = DisplayMarqueeType.Left
                 LndObject.MarqueeFormat = DisplayMarqueeFormat.Walk
             Else
-                ' The cut is a fixed 20 characters, not the display's column count.
-                LndObject.DisplayTextAt(RowIdx, ColIdx, FixString(CutSizeString(textDisplay, 20)), DisplayTextMode.Normal)
+                ' The text is cut to the display's column count.
+                LndObject.DisplayTextAt(RowIdx, ColIdx, FixString(CutSizeString(textDisplay, cols)), DisplayTextMode.Normal)
             End If
         Catch ex As Exception
             ErrorLog(ex, "UPOSObjectDisplayMarquees", ErrorLogPath)

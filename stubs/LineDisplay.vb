@@ -7,12 +7,15 @@ Public Class LineDisplay
     Private ReadOnly Screen() As String = {Space(20), Space(20)}
     ' The rows of the window that CreateWindow made current; Nothing while the screen is current.
     Private Window() As String
+    ' How many windows exist. Only the current window can be destroyed, and it is the last one made.
+    Private WindowCount As Integer
     Private ViewportHeight, ViewportWidth As Integer
     Private CursorRow, CursorColumn As Integer
     Private Marquee As DisplayMarqueeType
 
     Public ReadOnly Property Columns As Integer = 20
     Public ReadOnly Property CapHMarquee As Boolean = True
+    Public ReadOnly Property DeviceWindows As Integer = 4
     Public Property MarqueeFormat As DisplayMarqueeFormat
 
     Friend Sub New(ByVal name As String)
@@ -28,6 +31,15 @@ Public Class LineDisplay
             Marquee = value
             Show("marquee " & value.ToString)
         End Set
+    End Property
+
+    ''' <summary>
+    ''' The number of the current window; 0 is the screen.
+    ''' </summary>
+    Public ReadOnly Property CurrentWindow As Integer
+        Get
+            Return If(Window Is Nothing, 0, WindowCount)
+        End Get
     End Property
 
     Private ReadOnly Property Rows As String()
@@ -71,6 +83,8 @@ Public Class LineDisplay
 
     Public Sub CreateWindow(ByVal viewportRow As Integer, ByVal viewportColumn As Integer, ByVal viewportHeight As Integer, ByVal viewportWidth As Integer, ByVal windowHeight As Integer, ByVal windowWidth As Integer)
         CheckEnabled()
+        If WindowCount = DeviceWindows Then Throw New PosControlException("LineDisplay has no window left", ErrorCode.Illegal)
+        WindowCount += 1
         Window = Enumerable.Repeat(Space(windowWidth), windowHeight).ToArray()
         Me.ViewportHeight = viewportHeight
         Me.ViewportWidth = viewportWidth
@@ -81,6 +95,7 @@ Public Class LineDisplay
 
     Public Sub DestroyWindow()
         CheckEnabled()
+        If Window IsNot Nothing Then WindowCount -= 1
         Window = Nothing
         CursorRow = 0
         CursorColumn = 0

@@ -15,8 +15,10 @@ Public Class LineDisplayTests
     <Fact>
     Public Sub DisplayMarqueeScrollsAWindowOnlyWhenTheMarqueeIsOn()
         Using Display As New UposLineDisplay("SimDisplay", True, Log)
-            Assert.Equal(Shown("LineDisplay", Blank, "|Welcome to the corne|", "marquee Left"),
-                         Output(Sub() Display.DisplayMarquee("Welcome to the corner shop")))
+            For Times As Integer = 0 To Display.LndObject.DeviceWindows
+                Assert.EndsWith(Shown("LineDisplay", Blank, "|Welcome to the corne|", "marquee Left"),
+                                Output(Sub() Display.DisplayMarquee("Welcome to the corner shop")))
+            Next
         End Using
         Using Display As New UposLineDisplay("SimDisplay", False, Log)
             Assert.Equal(Shown("LineDisplay", "|Welcome to the corne|", Blank),
