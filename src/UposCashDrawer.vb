@@ -34,6 +34,8 @@ Public Class UposCashDrawer
             CdrObject.DeviceEnabled = True
         Catch ex As Exception
             ErrorLog(ex, "UPOSObjectNewCD", ErrorLogPath)
+            ' A drawer that opened but could not be claimed or enabled is closed, so it is not left open.
+            If CdrObject IsNot Nothing AndAlso CdrObject.State <> ControlState.Closed Then CdrObject.Close()
             CdrObject = Nothing
         End Try
     End Sub

@@ -42,8 +42,8 @@ Public Class UposLineDisplay
             LndObject.DeviceEnabled = True
         Catch ex As Exception
             ErrorLog(ex, "UPOSObjectNewLD", ErrorLogPath)
-            If Not LndObject Is Nothing Then
-                ' A device that was created but could not be claimed or enabled is closed, so it
+            If Not LndObject Is Nothing AndAlso LndObject.State <> ControlState.Closed Then
+                ' A device that was opened but could not be claimed or enabled is closed, so it
                 ' is not left open.
                 LndObject.Close()
             End If
@@ -183,12 +183,13 @@ Public Class UposLineDisplay
             If disposing Then
                 If Not LndObject Is Nothing Then
                     ' Any marquee window is torn down before the text is cleared and the device
-                    ' released.
+                    ' released and closed.
                     StopMarquee()
                     Try
                         LndObject.ClearText() 'Clear previous text in front panel
                         LndObject.DeviceEnabled = False
                         LndObject.Release()
+                        LndObject.Close()
                     Catch ex As Exception
                         LndObject.Close()
                         LndObject = Nothing

@@ -59,6 +59,8 @@ Public Class UposPrinter
             End Try
         Catch ex As Exception
             ErrorLog(ex, "NEWPOSPrinter", ErrorLogPath)
+            ' A printer that opened but could not be claimed or enabled is closed, so it is not left open.
+            If PosPrinterObject IsNot Nothing AndAlso PosPrinterObject.State <> ControlState.Closed Then PosPrinterObject.Close()
             PosPrinterObject = Nothing
         End Try
     End Sub

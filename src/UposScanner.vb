@@ -60,7 +60,8 @@ Public Class UposScanner
         Catch ex As Exception
             ErrorLog(ex, "UPOSObjectNewLD", ErrorLogPath)
             If ScanObject IsNot Nothing Then
-                ScanObject.Close()
+                ' Only a device that opened is closed; Close on a closed device throws.
+                If ScanObject.State <> ControlState.Closed Then ScanObject.Close()
                 ScanObject = Nothing
             End If
             Exit Sub

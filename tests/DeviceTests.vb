@@ -52,6 +52,7 @@ Public Class LineDisplayTests
         End Using
         Assert.Equal(DisplayMarqueeType.None, Device.MarqueeType)
         Assert.False(Device.DeviceEnabled)
+        Assert.Equal(ControlState.Closed, Device.State)
         Using Again As New UposLineDisplay("SimDisplay", False, Log)
             Assert.NotNull(Again.LndObject)
         End Using
