@@ -31,6 +31,7 @@ Public Class UposLineDisplay
                 End If
             Next
         Catch ex As Exception
+            ErrorLog(ex, "UPOSObjectNewLD", ErrorLogPath)
             LndObject = Nothing
             Exit Sub
         End Try

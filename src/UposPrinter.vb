@@ -36,6 +36,7 @@ Public Class UposPrinter
                 End If
             Next
         Catch ex As Exception
+            ErrorLog(ex, "NEWPOSPrinter", ErrorLogPath)
             PosPrinterObject = Nothing
             Exit Sub
         End Try

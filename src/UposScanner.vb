@@ -37,7 +37,8 @@ Public Class UposScanner
                 End If
             Next
         Catch ex As Exception
-            ' A failed device search leaves ScanObject Nothing and writes no log entry.
+            ' A failed device search is logged and leaves ScanObject Nothing.
+            ErrorLog(ex, "UPOSObjectNewLD", ErrorLogPath)
             ScanObject = Nothing
             Exit Sub
         End Try
