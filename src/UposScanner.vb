@@ -12,12 +12,12 @@ Public Class UposScanner
     Public ReadCount As Integer = 0
     Public Sub New(ByVal oScanner As String, Optional ByVal ErrorPath As String = Nothing)
 
-        Dim LocalScanner As Microsoft.PointOfService.PosExplorer
+        Dim PosExplorerObj As PosExplorer
 
         ' Set the scanner device name, error objects and logging locations in the system
         ScanObjName = oScanner
 
-        LocalScanner = New Microsoft.PointOfService.PosExplorer
+        PosExplorerObj = New PosExplorer
 
         ' If logging location is set in the calling system then use it.
         If Not String.IsNullOrEmpty(ErrorPath) Then
@@ -28,11 +28,11 @@ Public Class UposScanner
         ' Locate the scanner device based on the configuration setting
         ' passed in the constructor
         Try
-            For Each DeviceInfo In LocalScanner.GetDevices("Scanner")
+            For Each DeviceInfo In PosExplorerObj.GetDevices("Scanner")
                 ' The match ignores case. If no device matches, ScanObject stays Nothing, Open
                 ' below fails, and that failure is logged.
                 If DeviceInfo.serviceobjectname.ToString.ToLower = ScanObjName.ToLower Then
-                    ScanObject = LocalScanner.CreateInstance(DeviceInfo)
+                    ScanObject = PosExplorerObj.CreateInstance(DeviceInfo)
                     Exit For
                 End If
             Next
