@@ -319,8 +319,8 @@ Public Class UposPrinter
             If Not File.Exists(ImagePath) Then Exit Sub
             If PosPrinterObject Is Nothing Then Exit Sub
 
-            ' PrintBitmap takes no height; -2 is the centre alignment value, as for SetBitmap.
-            PosPrinterObject.PrintBitmap(PrinterStation.Receipt, ImagePath, ImgWidth, -2)
+            ' PrintBitmap takes no height; the bitmap is centred, as for SetBitmap.
+            PosPrinterObject.PrintBitmap(PrinterStation.Receipt, ImagePath, ImgWidth, PosPrinter.PrinterBitmapCenter)
         Catch ex As PosControlException
             ErrorLog(ex.Message, ErrorLogPath)
         End Try
@@ -345,8 +345,7 @@ Public Class UposPrinter
             ' Devices without receipt bitmap support are skipped without logging.
             If PosPrinterObject.CapRecBitmap = False Then Exit Sub
 
-            ' -2 is the centre alignment value.
-            PosPrinterObject.SetBitmap(ImgIdx, PrinterStation.Receipt, ImagePath, ImgWidth, -2)
+            PosPrinterObject.SetBitmap(ImgIdx, PrinterStation.Receipt, ImagePath, ImgWidth, PosPrinter.PrinterBitmapCenter)
         Catch ex As PosControlException
             ErrorLog(ex.Message, ErrorLogPath)
         End Try
@@ -385,7 +384,7 @@ Public Class UposPrinter
             Dim Codes As String
             ' This is the raw drawer kick sequence, sent through the receipt station when no
             ' drawer object is set.
-            Codes = Chr(27) & "p07y"
+            Codes = ESC & "p07y"
             PrintLine(" ")
             PrintLine(Codes)
         End If

@@ -10,6 +10,9 @@ Public Class PosPrinter
     Private ReadOnly Bitmaps As New Dictionary(Of Integer, String)
     Private LineOpen As Boolean
 
+    ' The bitmap alignment that centres a bitmap on the station.
+    Public Const PrinterBitmapCenter As Integer = -2
+
     Public Property CharacterSet As Integer
     Public ReadOnly Property CapRecBitmap As Boolean = True
 
