@@ -112,7 +112,6 @@ Public Class UposPrinter
     ''' including any CRLF it already has.
     ''' </summary>
     Private Function WrapData(ByVal st As String, ByVal MaxLine As Integer) As String
-        Dim St1 As String = st
         Dim St2 As String
         Dim w As String
         Dim WordArray() As String
@@ -122,7 +121,7 @@ Public Class UposPrinter
             TextWrapped = st
         Else
             ' Runs of spaces collapse, because empty entries are dropped.
-            WordArray = St1.Split(New String() {" "}, StringSplitOptions.RemoveEmptyEntries)
+            WordArray = st.Split(New String() {" "}, StringSplitOptions.RemoveEmptyEntries)
             TextWrapped = ""
 
             For Each w In WordArray
@@ -173,7 +172,7 @@ Public Class UposPrinter
 
         MaxSize = 40
         If Wide Then
-            MaxSize = CInt(MaxSize / 2)
+            MaxSize = MaxSize \ 2
         End If
 
         If String.IsNullOrEmpty(Data2) And String.IsNullOrEmpty(Data3) Then
@@ -366,7 +365,7 @@ Public Class UposPrinter
         'where x1+x2 nis the pulse lenght (in 20ms)
         'y is milliseconds per unit
 
-        For Each cd As String In Codes
+        For Each cd As Integer In Codes
             ' Each code is turned into one character. The whole sequence goes through PrintLine,
             ' so it is prefixed with ESC|N and followed by CRLF.
             str = str & Chr(cd)
@@ -402,20 +401,18 @@ Public Class UposPrinter
 
     Public Function TestPrinter() As Boolean
         If PosPrinterObject Is Nothing Then Return False
-        Dim rtn As Boolean = False
         Try
             PosPrinterObject.CheckHealth(HealthCheckLevel.Internal)
             ' Only these two exact texts count as healthy. Any other text returns False and is not
             ' logged.
             If PosPrinterObject.CheckHealthText = "Internal HCheck:Successful" Or PosPrinterObject.CheckHealthText = "Internal HCheck: Complete" Then
-                rtn = True
-                Exit Try
+                Return True
             End If
         Catch ex As Exception
             Try
                 ' A device that throws on CheckHealth but is Idle is reported as working, and
                 ' nothing is logged.
-                If PosPrinterObject.State = ControlState.Idle Then '0x2 (2)
+                If PosPrinterObject.State = ControlState.Idle Then
                     Return True
                 End If
             Catch
@@ -426,7 +423,7 @@ Public Class UposPrinter
             Return False
         End Try
 
-        Return rtn
+        Return False
 
     End Function
 
