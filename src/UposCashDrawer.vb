@@ -23,7 +23,7 @@ Public Class UposCashDrawer
             For Each DeviceInfo In PosExplorerObj.GetDevices("CashDrawer") 'Loop through Devices
                 ' The service object name is matched without regard to case. If nothing matches,
                 ' CdrObject stays Nothing and Open fails into the catch below.
-                If DeviceInfo.serviceobjectname.ToString.ToLower = CdrObjName.ToLower Then
+                If DeviceInfo.ServiceObjectName.ToLower = CdrObjName.ToLower Then
                     CdrObject = PosExplorerObj.CreateInstance(DeviceInfo)
                     Exit For
                 End If

@@ -25,7 +25,7 @@ Public Class UposLineDisplay
             For Each DeviceInfo In PosExplorerObj.GetDevices("LineDisplay") 'Loop through Devices
                 ' The service object name is matched without regard to case. If nothing matches,
                 ' LndObject stays Nothing and Open fails into the catch below.
-                If DeviceInfo.serviceobjectname.ToString.ToLower = LndObjName.ToLower Then
+                If DeviceInfo.ServiceObjectName.ToLower = LndObjName.ToLower Then
                     LndObject = PosExplorerObj.CreateInstance(DeviceInfo)
                     Exit For
                 End If

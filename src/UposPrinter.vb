@@ -30,7 +30,7 @@ Public Class UposPrinter
 
             PosPrinterObject = Nothing
             For Each DeviceInfo In PosExplorerObj.GetDevices("POSPrinter") 'Loop through Devices
-                If DeviceInfo.serviceobjectname.ToString.ToLower = PrinterLogicalName.ToLower Then
+                If DeviceInfo.ServiceObjectName.ToLower = PrinterLogicalName.ToLower Then
                     PosPrinterObject = PosExplorerObj.CreateInstance(DeviceInfo)
                     Exit For
                 End If

@@ -31,7 +31,7 @@ Public Class UposScanner
             For Each DeviceInfo In PosExplorerObj.GetDevices("Scanner")
                 ' The match ignores case. If no device matches, ScanObject stays Nothing, Open
                 ' below fails, and that failure is logged.
-                If DeviceInfo.serviceobjectname.ToString.ToLower = ScanObjName.ToLower Then
+                If DeviceInfo.ServiceObjectName.ToLower = ScanObjName.ToLower Then
                     ScanObject = PosExplorerObj.CreateInstance(DeviceInfo)
                     Exit For
                 End If
